@@ -228,7 +228,7 @@ Public Class JobTests
             World.WaitFor(Function() world.Find("Button1").Enabled)
             world.Click("Button1")
             'the installer's thread waits on its lock "runner2" while the window is closed
-            Threading.Monitor.Enter("runner2")
+            Assert.True(Threading.Monitor.TryEnter("runner2", 60000))
             Try
                 world.Answer("Backup Minecraft before installing?", "No")
                 world.Form.BeginInvoke(New MethodInvoker(AddressOf world.Form.Close))
