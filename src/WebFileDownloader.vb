@@ -9,12 +9,7 @@ Public Class WebFileDownloader
         Using response As WebResponse = request.GetResponse()
             Using input As Stream = response.GetResponseStream()
                 Using output As New FileStream(Location, FileMode.Create)
-                    Dim buffer(8191) As Byte
-                    Dim read As Integer = input.Read(buffer, 0, buffer.Length)
-                    Do While read > 0
-                        output.Write(buffer, 0, read)
-                        read = input.Read(buffer, 0, buffer.Length)
-                    Loop
+                    input.CopyTo(output)
                 End Using
             End Using
         End Using
