@@ -186,25 +186,16 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ClearModsEmptiesTheModsFolder()
+    <Theory>
+    <InlineData("Button7", "Clear all mods in the mods folder?", "Mods Folder Cleared", "mods")>
+    <InlineData("Button8", "Clear all config files in the config folder?", "Config Folder Cleared", "config")>
+    Public Sub ClearModsAndClearConfigEmptyTheirFolder(ByVal button As String, ByVal question As String, ByVal done As String, ByVal folder As String)
         Using world As New World()
             world.Open()
-            world.Click("Button7")
-            world.Answer("Clear all mods in the mods folder?", "Yes")
-            world.Answer("Mods Folder Cleared", "OK")
-            Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(world.Minecraft, "mods")))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ClearConfigEmptiesTheConfigFolder()
-        Using world As New World()
-            world.Open()
-            world.Click("Button8")
-            world.Answer("Clear all config files in the config folder?", "Yes")
-            world.Answer("Config Folder Cleared", "OK")
-            Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(world.Minecraft, "config")))
+            world.Click(button)
+            world.Answer(question, "Yes")
+            world.Answer(done, "OK")
+            Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(world.Minecraft, folder)))
         End Using
     End Sub
 
