@@ -224,7 +224,7 @@ Public Class Form1
                 End If
 
 
-                If forgetouse <> Nothing Then
+                If forgeversion <> Nothing Then
                     If Not My.Computer.FileSystem.DirectoryExists(forgetouse) Then
                         My.Computer.FileSystem.CreateDirectory(forgetouse)
                     End If

@@ -88,6 +88,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub InstallWithoutForgeInTheVersionFileInstallsTheModAlone()
+        Using world As New World()
+            File.WriteAllText(Path.Combine(world.Site, "mods/1.3.2/LittleBlocks1.3.2.txt"), "v1 http://evvofen.example/littleblocks/ 1.0")
+            world.Open()
+            World.WaitFor(Function() world.Find("Button1").Enabled)
+            world.Click("Button1")
+            world.Answer("Backup Minecraft before installing?", "No")
+            world.Answer("LittleBlocks Mod Installed", "OK")
+            Assert.Contains("LittleBlocks.class", World.Unzip(Path.Combine(world.Minecraft, "bin/minecraft.jar")).Keys)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InstallWithBackupZipsMinecraftFirst()
         Using world As New World()
             world.Open()
