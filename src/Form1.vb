@@ -160,41 +160,47 @@ Public Class Form1
     Sub backup()
         'create runner and break on thread
         SyncLock "runner"
-            'first message 
-            MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
-            If Not System.IO.Directory.Exists("C:\Minecraft_Backup\") Then
-                System.IO.Directory.CreateDirectory("C:\Minecraft_Backup\")
-            End If
+            Try
+                'first message 
+                MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
+                If Not System.IO.Directory.Exists("C:\Minecraft_Backup\") Then
+                    System.IO.Directory.CreateDirectory("C:\Minecraft_Backup\")
+                End If
 
-            Invoke(Sub() Label2.Text = "packing backup files")
+                Invoke(Sub() Label2.Text = "packing backup files")
 
-            'prepare name of the backup
-            Dim placedate As String = Format(Now, "dd-MM-yyyy")
-            Dim placehow As String = Format(Now, "Hmm")
-            Dim zipdate As String = placedate & "@" & placehow
-            Dim circumstance As String = backupname
+                'prepare name of the backup
+                Dim placedate As String = Format(Now, "dd-MM-yyyy")
+                Dim placehow As String = Format(Now, "Hmm")
+                Dim zipdate As String = placedate & "@" & placehow
+                Dim circumstance As String = backupname
 
-            Invoke(Sub() Label2.Text = "removing tga files")
+                Invoke(Sub() Label2.Text = "removing tga files")
 
-            'remove tga files 
-            If System.IO.Directory.Exists(appdata & "\.minecraft\screenshots") AndAlso System.IO.Directory.GetFiles(appdata & "\.minecraft\screenshots", "*.tga").Length > 0 Then
-                Kill(appdata & "\.minecraft\screenshots\*.tga")
-            End If
+                'remove tga files 
+                If System.IO.Directory.Exists(appdata & "\.minecraft\screenshots") AndAlso System.IO.Directory.GetFiles(appdata & "\.minecraft\screenshots", "*.tga").Length > 0 Then
+                    Kill(appdata & "\.minecraft\screenshots\*.tga")
+                End If
 
-            'set full backup folder name
-            Dim zippath As String = "C:\Minecraft_Backup\" & zipdate & " (" & circumstance & ").zip"
-            Invoke(Sub() Label2.Text = "compressing backup files")
+                'set full backup folder name
+                Dim zippath As String = "C:\Minecraft_Backup\" & zipdate & " (" & circumstance & ").zip"
+                Invoke(Sub() Label2.Text = "compressing backup files")
 
-            'set zip string
-            Dim Backupm As New FastZip() 'create object
+                'set zip string
+                Dim Backupm As New FastZip() 'create object
 
-            'compress
-            Backupm.CreateZip(zippath, minecraft1Path, True, "")
+                'compress
+                Backupm.CreateZip(zippath, minecraft1Path, True, "")
 
-            'Message user that we are done zipping
-            MsgBox("A backup of your Minecraft has been created." & vbNewLine & vbNewLine & "It can be found by going to C:\Minecraft_Backup")
+                'Message user that we are done zipping
+                MsgBox("A backup of your Minecraft has been created." & vbNewLine & vbNewLine & "It can be found by going to C:\Minecraft_Backup")
 
-            Invoke(Sub() Me.callInstaller())
+                Invoke(Sub() Me.callInstaller())
+            Catch ex As Exception
+                threadwork = False
+                Invoke(Sub() Label2.Visible = False)
+                MsgBox(ex.Message)
+            End Try
         End SyncLock
 
     End Sub

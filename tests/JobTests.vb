@@ -122,6 +122,23 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub BackupFailingSaysWhyAndLetsTheWindowClose()
+        Using world As New World()
+            Directory.Delete(world.Backups)
+            File.WriteAllText(world.Backups, "")
+            world.Open()
+            World.WaitFor(Function() world.Find("Button1").Enabled)
+            world.Click("Button1")
+            world.Answer("Backup Minecraft before installing?", "Yes")
+            world.Answer("Depending on how many world saves you have", "OK")
+            world.Answer("Could not find a part of the path", "OK")
+            World.WaitFor(Function() Not world.Find("Label2").Visible)
+            world.Form.BeginInvoke(New MethodInvoker(AddressOf world.Form.Close))
+            World.WaitFor(Function() world.Form.IsDisposed)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InstallFailingToDownloadRemovesTheCachedDownloads()
         Using world As New World()
             File.Delete(Path.Combine(world.Site, "requisites/1.3.2/forge-1.3.2.zip"))
