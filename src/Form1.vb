@@ -64,6 +64,9 @@ Public Class Form1
 
     Private WithEvents _Downloader As WebFileDownloader
 
+    'SHA-256 of the ICSharpCode.SharpZipLib.dll (1.4.2) that the installer is built with
+    Dim sharpziplibHash As String = "cb9c05b5a1e1db26ff43490ee26f2e02abae3f321d2dd5ddd43a68da48eab83d"
+
 
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If threadwork Then
@@ -97,12 +100,23 @@ Public Class Form1
             If My.Computer.FileSystem.FileExists(Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll") = False Then
                 _Downloader = New WebFileDownloader()
                 _Downloader.DownloadFileWithProgress("http://www.draledor.example/requisites/vital/ICSharpCode.SharpZipLib.dll", Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll")
+                SharpCheck()
                 Application.Restart()
             End If
         Catch ex As Exception
             MsgBox("Installer cannot download file for resource extracting. Please either restart the installer and try again or run the installer as administrator or download the file manually and place it next to the installer." & vbNewLine & " To download manually open this link in web browser https://downloads.draledor.example/ICSharpCode.SharpZipLib.dll")
         End Try
 
+    End Sub
+
+    'a downloaded library that is not the one the installer is built with is deleted, not loaded
+    Private Sub SharpCheck()
+        Using sha As SHA256 = SHA256.Create()
+            If BitConverter.ToString(sha.ComputeHash(File.ReadAllBytes(Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll"))).Replace("-", "").ToLower() <> sharpziplibHash Then
+                My.Computer.FileSystem.DeleteFile(Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll")
+                Throw New IOException("The downloaded ICSharpCode.SharpZipLib.dll is not the expected file.")
+            End If
+        End Using
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
@@ -654,6 +668,7 @@ Public Class Form1
 
             If My.Computer.FileSystem.FileExists(Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll") = False Then
                 My.Computer.Network.DownloadFile("http://www.draledor.example/requisites/vital/ICSharpCode.SharpZipLib.dll", Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll", Nothing, Nothing, True, 2000, True)
+                SharpCheck()
             End If
 
             MsgBox("Reset Complete - Restart Installer")
