@@ -535,8 +535,10 @@ Public Class Form1
             BackgroundWorker1.ReportProgress(100, temp)
             BackgroundWorker1.CancelAsync()
         Catch ex As Exception
-            Timer1.Enabled = False
-            Label4.Text = modIs & " " & mineccraftversion
+            Invoke(Sub()
+                       Timer1.Enabled = False
+                       Label4.Text = modIs & " " & mineccraftversion
+                   End Sub)
 
             If My.Computer.FileSystem.FileExists(modtemp) Then
 
@@ -728,22 +730,24 @@ Public Class Form1
 
     Private Sub AuxFixDelete()
         Try
-            Dim Zip As ZipFile = New ZipFile(jarPath)
-            Zip.BeginUpdate()
-            Zip.Delete("aux.class")
-            Zip.CommitUpdate()
-            Zip.Close()
+            Using Zip As ZipFile = New ZipFile(jarPath)
+                Zip.BeginUpdate()
+                Zip.Delete("aux.class")
+                Zip.CommitUpdate()
+                Zip.Close()
+            End Using
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub AuxFixAdd()
         Try
-            Dim Zip As ZipFile = New ZipFile(jarPath)
-            Zip.BeginUpdate()
-            Zip.Add(auxpath, "aux.class")
-            Zip.CommitUpdate()
-            Zip.Close()
+            Using Zip As ZipFile = New ZipFile(jarPath)
+                Zip.BeginUpdate()
+                Zip.Add(auxpath, "aux.class")
+                Zip.CommitUpdate()
+                Zip.Close()
+            End Using
         Catch ex As Exception
             MsgBox("Cannot add aux.class! Please make sure minecraft is closed the try installing again!!")
             If My.Computer.FileSystem.FileExists(auxpath) Then
