@@ -465,16 +465,19 @@ Public Class Form1
     End Sub
 
     Private Sub tempclear()
-        If My.Computer.FileSystem.DirectoryExists(savePath) Then
-            My.Computer.FileSystem.DeleteDirectory(savePath, FileIO.DeleteDirectoryOption.DeleteAllContents)
-        End If
+        Try
+            If My.Computer.FileSystem.DirectoryExists(savePath) Then
+                My.Computer.FileSystem.DeleteDirectory(savePath, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            End If
 
-        If My.Computer.FileSystem.DirectoryExists(modPath) Then
-            My.Computer.FileSystem.DeleteDirectory(modPath, FileIO.DeleteDirectoryOption.DeleteAllContents)
-        End If
-        If My.Computer.FileSystem.FileExists(jarNewPath) Then
-            My.Computer.FileSystem.DeleteFile(jarNewPath)
-        End If
+            If My.Computer.FileSystem.DirectoryExists(modPath) Then
+                My.Computer.FileSystem.DeleteDirectory(modPath, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            End If
+            If My.Computer.FileSystem.FileExists(jarNewPath) Then
+                My.Computer.FileSystem.DeleteFile(jarNewPath)
+            End If
+        Catch ex As Exception
+        End Try
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
