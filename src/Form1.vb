@@ -488,7 +488,7 @@ Public Class Form1
             Dim openbackup As String = ""
             Dim msgBResult As MsgBoxResult = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
             If msgBResult = MsgBoxResult.Yes Then
-                If TextBox1.Text <> "" AndAlso My.Computer.FileSystem.DirectoryExists(mods1Path) Then
+                If TextBox1.Text <> "" AndAlso My.Computer.FileSystem.FileExists(TextBox1.Text) AndAlso My.Computer.FileSystem.DirectoryExists(mods1Path) Then
                     'delete mods folder
                     My.Computer.FileSystem.DeleteDirectory(mods1Path, FileIO.DeleteDirectoryOption.DeleteAllContents)
                     'recreate

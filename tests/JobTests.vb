@@ -173,7 +173,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub RestoreWithoutABackupOrAnsweredNoRestoresNothing()
+    Public Sub RestoreWithoutABackupOrAnsweredNoOrOfAMissingFileKeepsTheMods()
         Using world As New World()
             world.Open()
             world.Click("Button2")
@@ -183,6 +183,9 @@ Public Class JobTests
             world.Click("Button2")
             world.Answer("Are you sure you wish to restore to earlier backup?", "No")
             world.Answer("Restore Aborted.", "OK")
+            world.Click("Button2")
+            world.Answer("Are you sure you wish to restore to earlier backup?", "Yes")
+            world.Answer("Could not find file", "OK")
             Assert.True(File.Exists(Path.Combine(world.Minecraft, "mods/OtherMod.zip")))
         End Using
     End Sub
