@@ -98,6 +98,13 @@ Public Class World
                                            End Sub))
     End Sub
 
+    'opens the window, waits until the site's answer enables Install Mod, and clicks it
+    Public Sub ClickInstall()
+        Open()
+        WaitFor(Function() Find("Button1").Enabled)
+        Click("Button1")
+    End Sub
+
     'waits for a message box whose text starts so, answers it with the button and returns its text
     Public Function Answer(ByVal startsWith As String, ByVal button As String) As String
         Dim box As Form = Nothing
