@@ -37,7 +37,7 @@ Public Class Form1
     Dim threadwork As Boolean
 
     'set temp web version array
-    Dim tempp As String()
+    Dim version_parts As String()
 
     'set a variant of strings for the version info (set in background worker)
     'Get Project Info
@@ -52,7 +52,7 @@ Public Class Form1
 
     Dim version As String = "v1"
     Dim msgboxname As String = modIs & " Mod Installed"
-    Dim mineccraftversion As String = " for Minecraft 1.3.2"
+    Dim minecraftversion As String = " for Minecraft 1.3.2"
     Dim backupname As String = "Before Installing " & modIs
 
     'Forge
@@ -145,8 +145,8 @@ Public Class Form1
                 Label2.Text = "Backing Up Minecraft.."
                 threadwork = True
 
-                Dim blinker As New Threading.Thread(AddressOf Me.backup)
-                blinker.Start()
+                Dim backupThread As New Threading.Thread(AddressOf Me.backup)
+                backupThread.Start()
 
             ElseIf msgBResult = MsgBoxResult.No Then
                 Label2.Visible = True
@@ -164,8 +164,8 @@ Public Class Form1
         Try
             threadwork = True
             ProgressBar1.Visible = True
-            Dim blinker As New Threading.Thread(AddressOf Me.Installer)
-            blinker.Start()
+            Dim installerThread As New Threading.Thread(AddressOf Me.Installer)
+            installerThread.Start()
         Catch ex As Exception
 
         End Try
@@ -185,8 +185,8 @@ Public Class Form1
 
                 'prepare name of the backup
                 Dim placedate As String = Format(Now, "dd-MM-yyyy")
-                Dim placehow As String = Format(Now, "Hmm")
-                Dim zipdate As String = placedate & "@" & placehow
+                Dim placetime As String = Format(Now, "Hmm")
+                Dim zipdate As String = placedate & "@" & placetime
                 Dim circumstance As String = backupname
 
                 Invoke(Sub() Label2.Text = "removing tga files")
@@ -540,7 +540,7 @@ Public Class Form1
         Catch ex As Exception
             Invoke(Sub()
                        Timer1.Enabled = False
-                       Label4.Text = modIs & " " & mineccraftversion
+                       Label4.Text = modIs & " " & minecraftversion
                    End Sub)
 
             If My.Computer.FileSystem.FileExists(modtemp) Then
@@ -583,13 +583,13 @@ Public Class Form1
         Try
             If Not version_info = Nothing Then
                 Timer1.Enabled = False
-                tempp = version_info.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
-                modVersion_new = tempp(2).Trim
-                If tempp.Count > 3 Then
-                    forgeversion = tempp(3).Trim
+                version_parts = version_info.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
+                modVersion_new = version_parts(2).Trim
+                If version_parts.Count > 3 Then
+                    forgeversion = version_parts(3).Trim
                 End If
 
-                Label4.Text = modIs & " " & modVersion_new & mineccraftversion
+                Label4.Text = modIs & " " & modVersion_new & minecraftversion
 
                 If My.Computer.FileSystem.FileExists(modtemp) Then
 
@@ -616,11 +616,11 @@ Public Class Form1
                         My.Computer.FileSystem.WriteAllText(modtemp & ".txt", modVersion_new, False)
                     End If
                 End If
-                If tempp(0) = "" Then
+                If version_parts(0) = "" Then
                     Exit Sub
                 End If
 
-                If tempp(0) = version Then
+                If version_parts(0) = version Then
                     Exit Sub
                 End If
 
@@ -628,7 +628,7 @@ Public Class Form1
 
                 If msgBResult = MsgBoxResult.Yes Then
                     Try
-                        Dim updateUrl As String = tempp(1).Trim
+                        Dim updateUrl As String = version_parts(1).Trim
                         If updateUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase) OrElse updateUrl.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
                             System.Diagnostics.Process.Start(updateUrl)
                         End If
