@@ -187,7 +187,6 @@ Public Class Form1
                 Dim placedate As String = Format(Now, "dd-MM-yyyy")
                 Dim placetime As String = Format(Now, "Hmm")
                 Dim zipdate As String = placedate & "@" & placetime
-                Dim circumstance As String = backupname
 
                 Invoke(Sub() Label2.Text = "removing tga files")
 
@@ -197,7 +196,7 @@ Public Class Form1
                 End If
 
                 'set full backup folder name
-                Dim zippath As String = "C:\Minecraft_Backup\" & zipdate & " (" & circumstance & ").zip"
+                Dim zippath As String = "C:\Minecraft_Backup\" & zipdate & " (" & backupname & ").zip"
                 Invoke(Sub() Label2.Text = "compressing backup files")
 
                 'set zip string
@@ -482,10 +481,6 @@ Public Class Form1
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Try
-            'create paths
-            Dim appdata As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-            Dim mainm1 As String = appdata + "\.minecraft"
-            Dim openbackup As String = ""
             Dim msgBResult As MsgBoxResult = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
             If msgBResult = MsgBoxResult.Yes Then
                 If TextBox1.Text <> "" AndAlso My.Computer.FileSystem.FileExists(TextBox1.Text) AndAlso My.Computer.FileSystem.DirectoryExists(mods1Path) Then
@@ -501,11 +496,10 @@ Public Class Form1
                     Label3.Text = "Please Wait... Restoring"
                     Label3.Refresh()
                     Label3.Text = "Please Wait... Restoring"
-                    openbackup = TextBox1.Text
                     'create new fastzip
                     Dim Backupe As New FastZip()
                     'extract that backup
-                    Backupe.ExtractZip(openbackup, minecraft1Path, "")
+                    Backupe.ExtractZip(TextBox1.Text, minecraft1Path, "")
                     Beep()
                     MsgBox("Your backup has been restored.")
                     TextBox1.Text = ""
@@ -532,10 +526,8 @@ Public Class Form1
 
     Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Try
-            Dim temp As String
             Dim DownloadSite As New System.Net.WebClient
-            temp = DownloadSite.DownloadString(aboutdownload)
-            BackgroundWorker1.ReportProgress(100, temp)
+            BackgroundWorker1.ReportProgress(100, DownloadSite.DownloadString(aboutdownload))
             BackgroundWorker1.CancelAsync()
         Catch ex As Exception
             Invoke(Sub()
