@@ -519,8 +519,8 @@ Public Class Form1
     End Sub
 
     Private Sub Label5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Label5.Click
-        If My.Computer.FileSystem.DirectoryExists("C:\Minecraft_Backup") Then
-            System.Diagnostics.Process.Start("C:\Minecraft_Backup")
+        If My.Computer.FileSystem.DirectoryExists(minecraftBackup) Then
+            System.Diagnostics.Process.Start(minecraftBackup)
         End If
     End Sub
 
